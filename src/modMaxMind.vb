@@ -110,6 +110,7 @@ Module modMaxMind
                                 ' Location rows are matched on the ID found by a BLOCK query, so
                                 ' that query has to run first.
                                 If (s.locID = currentRow(0).ToString) Then
+                                    s.country = currentRow(1).ToString
                                     s.region = currentRow(2).ToString
                                     s.city = currentRow(3).ToString
                                     s.postalCode = currentRow(4).ToString
