@@ -1,6 +1,5 @@
 ' Stand-in for Excel (Microsoft.Office.Interop.Excel), the host that loads the add-in: the members
 ' that connect calls, on one plain worksheet held in memory.
-Imports Microsoft.Win32
 
 Namespace Microsoft.Office.Interop.Excel
 

@@ -1,9 +1,7 @@
-Imports xCELLgeo
-
 ''' <summary>
 ''' Runs the add-in as Excel does, on the stand-in Excel, from this project's output folder, where
-''' the build puts the add-in with its user.dat and license.xml. Each test starts from a new install:
-''' a trial with no run used and no databases.
+''' the build puts the add-in with its user.dat and license.xml. Each test starts from a new install,
+''' registered with Excel: a trial with no run used and no databases.
 ''' </summary>
 Public Class ConnectTests
 
@@ -25,6 +23,9 @@ Public Class ConnectTests
 
     Public Sub New()
         File.WriteAllText(sAppFold & "/user.dat", "LicType=Trial" & vbCrLf & "TryCnt=00")
+        Using regKey As RegistryKey = OptionsKey()
+            regKey.SetValue("OPEN", "/A ""xCELLgeo.connect""")
+        End Using
         For Each sDir As String In {"/dbcountry", "/dbcity"}
             If Directory.Exists(sAppFold & sDir) Then Directory.Delete(sAppFold & sDir, True)
         Next
@@ -54,10 +55,9 @@ Public Class ConnectTests
         Answer(Sub() addin.OnConnection(If(oApp, app), ext_ConnectMode.ext_cm_AfterStartup, "xCELLgeo.connect", custom))
     End Sub
 
-    ''' <summary>Connects and loads the ribbon, as Excel does at startup; a first connection's restart message is passed over.</summary>
+    ''' <summary>Connects and loads the ribbon, as Excel does at startup.</summary>
     Private Sub Start()
         ConnectAddin()
-        seen.Clear()
         addin.FSStoolsInitialize(ribbon)
     End Sub
 
