@@ -41,6 +41,11 @@ Public Class Form1
                         Directory.Delete(g_AppFold & "\dbcity\blockfiles", True)
                     End If
                     carveBlockFile(sCityFileBlk)
+                    ' The new pieces take the old ones' place in the index that look-ups choose a piece by.
+                    dDictBlk.Clear()
+                    For Each sPiece As String In Directory.GetFiles(g_AppFold & "\dbcity\blockfiles")
+                        queryMaxMindBlk(sPiece)
+                    Next
             End Select
         Next
         ShowStatus()

@@ -390,7 +390,7 @@ Public Class connect
                         applicationObject.Selection.NumberFormat = "@"
                         objCell.Value = BitConverter.ToUInt32(IPAddress.Parse(objCell.value.toString).GetAddressBytes().Reverse().ToArray(), 0)
                     Catch ex As Exception
-                        If objCell.Value Then
+                        If objCell.Value IsNot Nothing Then
                             MsgBox("Error processing data.", MsgBoxStyle.OkOnly, "xCELLgeo")
                         End If
                     End Try
@@ -421,7 +421,7 @@ Public Class connect
                         applicationObject.Selection.NumberFormat = "@"
                         objCell.Value = New IPAddress(BitConverter.GetBytes(Convert.ToUInt32(objCell.value)).Reverse().ToArray()).ToString
                     Catch ex As Exception
-                        If objCell.Value Then
+                        If objCell.Value IsNot Nothing Then
                             MsgBox("Error processing data.", MsgBoxStyle.OkOnly, "xCELLgeo")
                         End If
                     End Try
@@ -454,7 +454,7 @@ Public Class connect
                         ' ends, once per cell.
                         objCell.Value = Dns.GetHostEntry(objCell.value.ToString).HostName
                     Catch ex As Exception
-                        If objCell.Value Then
+                        If objCell.Value IsNot Nothing Then
                             MsgBox("Error processing data.", MsgBoxStyle.OkOnly, "xCELLgeo")
                         End If
                     End Try
@@ -499,7 +499,7 @@ Public Class connect
 
                         objCell.Value = mGeoData.countryF & ", " & mGeoData.country
                     Catch ex As Exception
-                        If objCell.Value Then
+                        If objCell.Value IsNot Nothing Then
                             MsgBox("Error processing data.", MsgBoxStyle.OkOnly, "xCELLgeo")
                         End If
                     End Try
@@ -577,7 +577,7 @@ Public Class connect
                             ", " & mGeoData.country & ", " & mGeoData.latitude & ", " & mGeoData.longitude &
                             ", " & mGeoData.areacode & ", " & mGeoData.metrocode)
                     Catch ex As Exception
-                        If objCell.Value Then
+                        If objCell.Value IsNot Nothing Then
                             MsgBox("Error processing data.", MsgBoxStyle.OkOnly, "xCELLgeo")
                         End If
                     End Try
@@ -613,6 +613,7 @@ Public Class connect
                 regKey = Registry.CurrentUser.CreateSubKey("SOFTWARE\Wow6432Node\Microsoft\Office\" & sVer & "\Excel\Options\", RegistryKeyPermissionCheck.ReadWriteSubTree)
             Else
                 'Must be 64bit Excel of 64Bit OS then
+                regKey.Close()
                 regKey = Registry.CurrentUser.CreateSubKey("SOFTWARE\Microsoft\Office\" & sVer & "\Excel\Options\", RegistryKeyPermissionCheck.ReadWriteSubTree)
             End If
         Else
@@ -629,6 +630,7 @@ Public Class connect
             If value.StartsWith("OPEN") Then
                 iCntrA += 1
                 If regKey.GetValue(value).contains("xCELLgeo.connect") Then
+                    regKey.Close()
                     Return
                 End If
             End If
@@ -643,6 +645,7 @@ Public Class connect
             iCntrA += 1
             regKey.SetValue("OPEN" + iCntrA.ToString, "/A ""xCELLgeo.connect""", RegistryValueKind.String)
         End If
+        regKey.Close()
         MsgBox("To complete installation you will need to restart Microsoft Office Excel.", MsgBoxStyle.OkOnly, "xCELLgeo: Please restart Excel")
     End Sub
 

@@ -37,10 +37,12 @@ Module modMaxMind
         Dim myMMDelegate As myQueryMMDelegate = DirectCast(ar.AsyncDelegate, myQueryMMDelegate)
 
         ' //execute end invoke command
-        myMMDelegate.EndInvoke(Nothing, Nothing, result)
-
-        '// Done, and cleanup
-        g_iActiveMMDelegateCount -= 1
+        Try
+            myMMDelegate.EndInvoke(Nothing, Nothing, result)
+        Finally
+            '// Done, and cleanup, also when the call failed; callbacks may run at the same time
+            Interlocked.Decrement(g_iActiveMMDelegateCount)
+        End Try
     End Sub
 
     Delegate Sub myQueryMMDelegate(ByRef dbFile As String, ByVal dbType As String, ByRef s As geoData)
@@ -204,13 +206,15 @@ Module modMaxMind
             ' // construct a connection string using our directory
             Dim sConnString As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & sDBDir & ";" & _
              "Extended Properties=""Text;HDR=No;FMT=Delimited"""
-            Dim sConn As OleDb.OleDbConnection = New OleDb.OleDbConnection(sConnString)
+            Using sConn As OleDb.OleDbConnection = New OleDb.OleDbConnection(sConnString)
 
             Select Case dbType
                 Case "COUNTRY"
                     ' // construct a sql statement to execute against the file
-                    Dim sSQL As String = ("SELECT * FROM " & sDBFilename & " WHERE '" & s.IPint & "' BETWEEN F3 AND F4")
+                    Dim sSQL As String = ("SELECT * FROM " & sDBFilename & " WHERE ? BETWEEN F3 AND F4")
                     Dim sSQLCmd As OleDb.OleDbCommand = New OleDb.OleDbCommand(sSQL, sConn)
+                    ' The address is compared as a number with the numeric start and end columns.
+                    sSQLCmd.Parameters.AddWithValue("?", CDbl(s.IPint))
                     sConn.Open()
                     ' // Execute the SQL command to retrieve a result set (aka: datareader)
                     Dim sResults As OleDb.OleDbDataReader = sSQLCmd.ExecuteReader()
@@ -227,8 +231,9 @@ Module modMaxMind
                 Case "BLOCK"
                     Try
                         ' // construct a sql statement to execute against the file
-                        Dim sSQL As String = ("SELECT * FROM " & sDBFilename & " WHERE '" & s.IPint & "' BETWEEN F1 AND F2")
+                        Dim sSQL As String = ("SELECT * FROM " & sDBFilename & " WHERE ? BETWEEN F1 AND F2")
                         Dim sSQLCmd As OleDb.OleDbCommand = New OleDb.OleDbCommand(sSQL, sConn)
+                        sSQLCmd.Parameters.AddWithValue("?", CDbl(s.IPint))
                         sConn.Open()
                         ' // Execute the SQL command to retrieve a result set (aka: datareader)
                         Dim sResults As OleDb.OleDbDataReader = sSQLCmd.ExecuteReader()
@@ -279,7 +284,9 @@ Module modMaxMind
                     sResults.Close()
             End Select
             sConn.Close()
+            End Using
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 End Module

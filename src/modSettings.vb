@@ -78,7 +78,9 @@ Module modSettings
     ''' The installed Excel's version as CurVer names it, for example "Excel.Application.14".
     ''' </summary>
     Friend Function getExcelVersion() As String
-        Return Registry.ClassesRoot.OpenSubKey("Excel.Application\CurVer").GetValue("").ToString
+        Using regKey As RegistryKey = Registry.ClassesRoot.OpenSubKey("Excel.Application\CurVer")
+            Return regKey.GetValue("").ToString
+        End Using
     End Function
 
     ''' <summary>

@@ -29,6 +29,8 @@ Public Class ConnectTests
         For Each sDir As String In {"/dbcountry", "/dbcity"}
             If Directory.Exists(sAppFold & sDir) Then Directory.Delete(sAppFold & sDir, True)
         Next
+        ' As in a new Excel: no block pieces indexed yet.
+        dDictBlk.Clear()
     End Sub
 
     ''' <summary>Runs the action, closing each message box and form it shows as a user would; Form1 first imports sImport.</summary>
@@ -182,9 +184,10 @@ Public Class ConnectTests
         Column(2, "1.0.0.1")
         Start()
         SelectRange(1, 1, Worksheet.RowCount, 1)
-        addin.myDot2Dec()
+        Answer(Sub() addin.myDot2Dec())
         Assert.Equal({"16777217", Nothing, "abc", "134744072", "1.0.0.1"}, {Cell("A1"), Cell("A2"), Cell("A3"), Cell("A4"), Cell("B1")}.Select(Function(v) v?.ToString))
-        Assert.Empty(seen)
+        ' "abc" is no address, and says so once.
+        Assert.Equal({"xCELLgeo"}, seen)
     End Sub
 
     <Fact>
@@ -208,7 +211,7 @@ Public Class ConnectTests
         Column(1, "16777217", "abc", "4294967295")
         Start()
         SelectRange(1, 1, 3, 1)
-        addin.myDec2Dot()
+        Answer(Sub() addin.myDec2Dot())
         Assert.Equal({"1.0.0.1", "abc", "255.255.255.255"}, {Cell("A1"), Cell("A2"), Cell("A3")})
     End Sub
 
@@ -217,7 +220,7 @@ Public Class ConnectTests
         Column(1, "127.0.0.1", "abc")
         Start()
         SelectRange(1, 1, 2, 1)
-        addin.myRevDNS()
+        Answer(Sub() addin.myRevDNS())
         Assert.Equal("localhost", Cell("A1"))
     End Sub
 
@@ -227,7 +230,7 @@ Public Class ConnectTests
         Column(1, "1.0.0.1", "abc", "1.0.2.3")
         Start()
         SelectRange(1, 1, 3, 1)
-        addin.myGeoCtry()
+        Answer(Sub() addin.myGeoCtry())
         Assert.Equal({"Australia, AU", "abc", "China, CN"}, {Cell("A1"), Cell("A2"), Cell("A3")})
     End Sub
 
@@ -238,7 +241,7 @@ Public Class ConnectTests
         Column(1, "1.0.0.1", "abc", "1.0.4.1")
         Start()
         SelectRange(1, 1, 3, 1)
-        addin.myGeoCity()
+        Answer(Sub() addin.myGeoCity())
         Assert.Equal({"Melbourne, 07, , AU, -37.8167, 144.9667, , ", "abc", "Sydney, 02, 2000, AU, -33.8833, 151.2167, , "},
                      {Cell("A1"), Cell("A2"), Cell("A3")})
     End Sub
@@ -276,6 +279,17 @@ Public Class ConnectTests
         ' The pieces of the blocks file hold all its lines, in order.
         Dim sPieces As String() = Directory.GetFiles(sAppFold & "/dbcity/blockfiles").OrderBy(Function(s) s).ToArray
         Assert.Equal(BlocksCsv.Split(vbLf), sPieces.SelectMany(Function(s) File.ReadAllLines(s)))
+        ' The new pieces serve look-ups at once.
+        Assert.Equal("Melbourne, AU", addin._GetCityFromIP("1.0.0.1", False, False, True, False, False, False, False))
+    End Sub
+
+    <Fact>
+    Public Sub AnAsyncLookupThatFailsIsStillCountedDone()
+        Dim dLookup As New myQueryMMDelegate(AddressOf queryMaxMind)
+        g_iActiveMMDelegateCount = 1
+        Dim ar As IAsyncResult = dLookup.BeginInvoke(sAppFold & "/dbcountry/GeoIPCountryWhois.csv", "COUNTRY", New geoData, Nothing, Nothing)
+        Assert.ThrowsAny(Of IOException)(Sub() myquerymmCallback(ar))
+        Assert.Equal(0, g_iActiveMMDelegateCount)
     End Sub
 
     <Fact>
