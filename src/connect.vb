@@ -30,12 +30,10 @@ Public Class connect
     Sub OnAddInsUpdate(ByRef custom As System.Array) Implements Extensibility.IDTExtensibility2.OnAddInsUpdate
     End Sub
 
-#Disable Warning BC42105 ' Function doesn't return a value on all code paths
     Sub OnBeginShutdown(ByRef custom As System.Array) _
             Implements Extensibility.IDTExtensibility2.OnBeginShutdown
         On Error Resume Next
     End Sub
-#Enable Warning BC42105 ' Function doesn't return a value on all code paths
 
     Sub OnConnection(ByVal Application As Object, ByVal ConnectMode As Extensibility.ext_ConnectMode, ByVal AddInInst As Object, ByRef custom As System.Array) Implements Extensibility.IDTExtensibility2.OnConnection
         Try
@@ -82,7 +80,6 @@ Public Class connect
         End Try
     End Sub
 
-#Disable Warning BC42105 ' Function doesn't return a value on all code paths
     Sub OnDisconnection(ByVal RemoveMode As Extensibility.ext_DisconnectMode, ByRef custom As System.Array) Implements Extensibility.IDTExtensibility2.OnDisconnection
         ' Errors are ignored so the COM reference to Excel is still released.
         On Error Resume Next
@@ -92,14 +89,11 @@ Public Class connect
         Marshal.ReleaseComObject(applicationObject)
         applicationObject = Nothing
     End Sub
-#Enable Warning BC42105 ' Function doesn't return a value on all code paths
 
-#Disable Warning BC42105 ' Function doesn't return a value on all code paths
     Sub OnStartupComplete(ByRef custom As System.Array) Implements Extensibility.IDTExtensibility2.OnStartupComplete
         On Error Resume Next
 
     End Sub
-#Enable Warning BC42105 ' Function doesn't return a value on all code paths
 
     'Below are the functions needed for the custom Ribbon UI
 
