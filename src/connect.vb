@@ -102,9 +102,9 @@ Public Class connect
         Try
             ' The custom ribbon is returned only for Excel versions 12.0, 14.0 and 15.0. Any other
             ' version, or an error, gets Nothing, which means no custom ribbon.
-            If applicationObject.Version.ToString = "12.0" Or _
-                applicationObject.Version.ToString = "14.0" Or _
-                applicationObject.Version.ToString = "15.0" Then
+            If applicationObject.Version = "12.0" Or _
+                applicationObject.Version = "14.0" Or _
+                applicationObject.Version = "15.0" Then
                 Return My.Resources.ribbon
             Else
                 Return Nothing
@@ -661,7 +661,7 @@ Public Class connect
     Function _ReverseDNS(ByVal DecimalIPtoLookup As String) As String
         applicationObject.Volatile(bAppVolatile)
         applicationObject.Selection.NumberFormat = "@"
-        Return Dns.GetHostEntry(DecimalIPtoLookup.ToString.Trim).HostName
+        Return Dns.GetHostEntry(DecimalIPtoLookup.Trim).HostName
     End Function
 
     Function _GetCountryFromIP(ByVal IPtoGeolocate As String) As String

@@ -59,7 +59,7 @@ Module modMaxMind
                         ' skipped. The first block start value found is stored under the file
                         ' path, one entry per file.
                         If (Double.TryParse(currentRow(0), 0)) Then
-                            Call dDictBlk.Add(dbFile, currentRow(0).ToString)
+                            Call dDictBlk.Add(dbFile, currentRow(0))
                             Return
                         End If
                     Catch ex As Exception
@@ -85,9 +85,9 @@ Module modMaxMind
                                 ' Country rows hold the inclusive start and end addresses in
                                 ' columns 2 and 3, and the code and name in 4 and 5. The first
                                 ' matching row ends the search.
-                                If ((Convert.ToUInt32(s.IPint) >= Convert.ToUInt32(currentRow(2))) And (Convert.ToUInt32(s.IPint) <= Convert.ToUInt32(currentRow(3)))) Then
-                                    s.country = currentRow(4).ToString
-                                    s.countryF = currentRow(5).ToString
+                                If ((s.IPint >= Convert.ToUInt32(currentRow(2))) And (s.IPint <= Convert.ToUInt32(currentRow(3)))) Then
+                                    s.country = currentRow(4)
+                                    s.countryF = currentRow(5)
                                     Return
                                 End If
                             Case "BLOCK"
@@ -97,9 +97,9 @@ Module modMaxMind
                                     ' searching, so the first matching block file wins and it must
                                     ' be Nothing before a new address is looked up.
                                     If (g_sLocID Is Nothing) Then
-                                        If ((Convert.ToUInt32(s.IPint) >= Convert.ToUInt32(currentRow(0))) And (Convert.ToUInt32(s.IPint) <= Convert.ToUInt32(currentRow(1)))) Then
-                                            s.locID = currentRow(2).ToString
-                                            g_sLocID = currentRow(2).ToString
+                                        If ((s.IPint >= Convert.ToUInt32(currentRow(0))) And (s.IPint <= Convert.ToUInt32(currentRow(1)))) Then
+                                            s.locID = currentRow(2)
+                                            g_sLocID = currentRow(2)
                                             Return
                                         End If
                                     Else
@@ -111,15 +111,15 @@ Module modMaxMind
                             Case "CITY"
                                 ' Location rows are matched on the ID found by a BLOCK query, so
                                 ' that query has to run first.
-                                If (s.locID = currentRow(0).ToString) Then
-                                    s.country = currentRow(1).ToString
-                                    s.region = currentRow(2).ToString
-                                    s.city = currentRow(3).ToString
-                                    s.postalCode = currentRow(4).ToString
-                                    s.latitude = currentRow(5).ToString
-                                    s.longitude = currentRow(6).ToString
-                                    s.metrocode = currentRow(7).ToString
-                                    s.areacode = currentRow(8).ToString
+                                If (s.locID = currentRow(0)) Then
+                                    s.country = currentRow(1)
+                                    s.region = currentRow(2)
+                                    s.city = currentRow(3)
+                                    s.postalCode = currentRow(4)
+                                    s.latitude = currentRow(5)
+                                    s.longitude = currentRow(6)
+                                    s.metrocode = currentRow(7)
+                                    s.areacode = currentRow(8)
                                     Return
                                 End If
                         End Select
@@ -220,7 +220,7 @@ Module modMaxMind
                     Dim sResults As OleDb.OleDbDataReader = sSQLCmd.ExecuteReader()
                     If (sResults.HasRows) Then
                         While sResults.Read()
-                            If ((Convert.ToUInt32(s.IPint) >= Convert.ToUInt32(sResults(2).ToString)) And (Convert.ToUInt32(s.IPint) <= Convert.ToUInt32(sResults(3).ToString))) Then
+                            If ((s.IPint >= Convert.ToUInt32(sResults(2).ToString)) And (s.IPint <= Convert.ToUInt32(sResults(3).ToString))) Then
                                 s.country = sResults(4).ToString
                                 s.countryF = sResults(5).ToString
                                 Exit While
@@ -242,7 +242,7 @@ Module modMaxMind
                                 ' The same shared-result rule as the text-parser path applies: a
                                 ' location ID found earlier stops this search.
                                 If (g_sLocID Is Nothing) Then
-                                    If ((Convert.ToUInt32(s.IPint) >= Convert.ToUInt32(sResults(0).ToString)) And (Convert.ToUInt32(s.IPint) <= Convert.ToUInt32(sResults(1).ToString))) Then
+                                    If ((s.IPint >= Convert.ToUInt32(sResults(0).ToString)) And (s.IPint <= Convert.ToUInt32(sResults(1).ToString))) Then
                                         g_sLocID = sResults(2).ToString
                                         s.locID = sResults(2).ToString
                                         Exit While
