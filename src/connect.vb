@@ -555,14 +555,14 @@ Public Class connect
                             If mGeoData.locID Is Nothing Then
                                 queryMaxMind(sCityFileBlk, "BLOCK", mGeoData)
                             End If
-                            If mGeoData.locID Is Nothing = False Then
+                            If mGeoData.locID IsNot Nothing Then
                                 queryMaxMind(sCityFileLoc, "CITY", mGeoData)
                             End If
                         Else
                             If mGeoData.locID Is Nothing Then
                                 oledbMaxMind(sCityFileBlk, "BLOCK", mGeoData)
                             End If
-                            If mGeoData.locID Is Nothing = False Then
+                            If mGeoData.locID IsNot Nothing Then
                                 oledbMaxMind(sCityFileLoc, "CITY", mGeoData)
                             End If
                         End If
@@ -724,14 +724,14 @@ Public Class connect
             If mGeoData.locID Is Nothing Then
                 queryMaxMind(sCityFileBlk, "BLOCK", mGeoData)
             End If
-            If mGeoData.locID Is Nothing = False Then
+            If mGeoData.locID IsNot Nothing Then
                 queryMaxMind(sCityFileLoc, "CITY", mGeoData)
             End If
         Else
             If mGeoData.locID Is Nothing Then
                 oledbMaxMind(sCityFileBlk, "BLOCK", mGeoData)
             End If
-            If mGeoData.locID Is Nothing = False Then
+            If mGeoData.locID IsNot Nothing Then
                 oledbMaxMind(sCityFileLoc, "CITY", mGeoData)
             End If
         End If
