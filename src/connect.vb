@@ -736,32 +736,32 @@ Public Class connect
             End If
         End If
 
-        Dim strIndex As New Text.StringBuilder
-        strIndex.Append(mGeoData.city)
+        Dim strResult As New Text.StringBuilder
+        strResult.Append(mGeoData.city)
         If region = True Then
-            strIndex.Append(", " & mGeoData.region)
+            strResult.Append(", " & mGeoData.region)
         End If
         If postalcode = True Then
-            strIndex.Append(", " & mGeoData.postalCode)
+            strResult.Append(", " & mGeoData.postalCode)
         End If
         If country = True Then
-            strIndex.Append(", " & mGeoData.country)
+            strResult.Append(", " & mGeoData.country)
         End If
         ' This output puts longitude before latitude, while myGeoCity writes latitude first. The
         ' city is always included.
         If longitude = True Then
-            strIndex.Append(", " & mGeoData.longitude)
+            strResult.Append(", " & mGeoData.longitude)
         End If
         If latitude = True Then
-            strIndex.Append(", " & mGeoData.latitude)
+            strResult.Append(", " & mGeoData.latitude)
         End If
         If areacode = True Then
-            strIndex.Append(", " & mGeoData.areacode)
+            strResult.Append(", " & mGeoData.areacode)
         End If
         If metrocode = True Then
-            strIndex.Append(", " & mGeoData.metrocode)
+            strResult.Append(", " & mGeoData.metrocode)
         End If
-        Return strIndex.ToString
+        Return strResult.ToString
 
     End Function
 
