@@ -202,11 +202,10 @@ Module modMaxMind
     Friend Sub oledbMaxMind(ByRef dbFile As String, ByVal dbType As String, ByRef s As geoData)
         Dim sDBDir As String = Path.GetDirectoryName(dbFile) & "\"
         Dim sDBFilename As String = Path.GetFileName(dbFile)
-        Try
-            ' // construct a connection string using our directory
-            Dim sConnString As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & sDBDir & ";" & _
-             "Extended Properties=""Text;HDR=No;FMT=Delimited"""
-            Using sConn As OleDb.OleDbConnection = New OleDb.OleDbConnection(sConnString)
+        ' // construct a connection string using our directory
+        Dim sConnString As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & sDBDir & ";" & _
+         "Extended Properties=""Text;HDR=No;FMT=Delimited"""
+        Using sConn As OleDb.OleDbConnection = New OleDb.OleDbConnection(sConnString)
 
             Select Case dbType
                 Case "COUNTRY"
@@ -284,9 +283,6 @@ Module modMaxMind
                     sResults.Close()
             End Select
             sConn.Close()
-            End Using
-        Catch ex As Exception
-            Throw
-        End Try
+        End Using
     End Sub
 End Module
